@@ -16,7 +16,8 @@ Namespace Global.POSMySQL.GlobalFunctions
         End Function
 
         Public Function CurrentDate() As String
-            Return FormatDate(Day(Date.Now), Month(Date.Now), Year(Date.Now))
+            Dim Today As Date = Date.Today
+            Return FormatDate(Today.Day, Today.Month, Today.Year)
         End Function
 
         Public Function FormatDateTime(ByVal DateValue As DateTime, ByVal FormatType As String) As String
