@@ -16,12 +16,17 @@ Public Class DatabaseFixture
         Execute(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "seed.sql")))
     End Sub
 
-    Public Sub Execute(ByVal StrSQL As String, ParamArray Values() As Object)
+    'The values go in as @p0, @p1, ...
+    Public Function Command(ByVal StrSQL As String, ParamArray Values() As Object) As MySqlCommand
         Dim objCmd As New MySqlCommand(StrSQL, Connection)
         For i As Integer = 0 To Values.Length - 1
             objCmd.Parameters.AddWithValue("@p" & i.ToString, Values(i))
         Next
-        objCmd.ExecuteNonQuery()
+        Return objCmd
+    End Function
+
+    Public Sub Execute(ByVal StrSQL As String, ParamArray Values() As Object)
+        Command(StrSQL, Values).ExecuteNonQuery()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose

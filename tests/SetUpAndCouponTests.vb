@@ -27,9 +27,7 @@ Public Class SetUpAndCouponTests
 
     Private Function Orderings() As String
         Dim rs As New DataTable
-        Dim objCmd As New MySqlCommand("SELECT Ordering FROM MemberSearchColumn WHERE StaffID=@StaffID ORDER BY Ordering", Db.Connection)
-        objCmd.Parameters.AddWithValue("@StaffID", 2)
-        rs.Load(objCmd.ExecuteReader())
+        rs.Load(Db.Command("SELECT Ordering FROM MemberSearchColumn WHERE StaffID=@p0 ORDER BY Ordering", 2).ExecuteReader())
         Return Names(rs, "Ordering")
     End Function
 
