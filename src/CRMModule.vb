@@ -607,7 +607,7 @@ Public Class CRMModule
         Next
         If Trim(MemberDynamicString) <> "" Then
             MemberDynamicString = MemberDynamicString & " ) "
-            trs = objDB.List("SELECT MemberStaffID AS MemberID, count(*) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & MemberDynamicString & " group by MemberStaffID", objCnn)
+            trs = objDB.List("SELECT MemberStaffID AS MemberID, count(DISTINCT UDDID) AS TotalRecord FROM UserDefineValue WHERE MemberOrStaff=1 " & MemberDynamicString & " group by MemberStaffID", objCnn)
             MemberDynamicList = ""
             For i = 0 To trs.Rows.Count - 1
                 If trs.Rows(i).Item("TotalRecord") >= tmpInt Then
@@ -633,6 +633,8 @@ Public Class CRMModule
                 SearchCode = " AND (UDDID=" & trs1.Rows(i).Item("UDDID").ToString & " AND UDVValue " & DynamicNumericString(i) & ")"
                 If MemberDynamicList <> "" Then
                     SearchCode1 = " AND MemberStaffID IN (" & MemberDynamicList & ")"
+                ElseIf tmpInt > 0 Then
+                    SearchCode1 = " AND 0=1"
                 End If
                 SearchCode = "select MemberStaffID As MemberID FROM UserDefineValue WHERE MemberOrStaff=1 AND HistoryGroupID=0 " & SearchCode & SearchCode1
                 rs = objDB.List(SearchCode, objCnn)
@@ -668,6 +670,8 @@ Public Class CRMModule
                 SearchCode = " AND (UDDID=" & trs1.Rows(i).Item("UDDID").ToString & " AND UDVDate " & DynamicDateString(i) & ")"
                 If MemberDynamicList <> "" Then
                     SearchCode1 = " AND MemberStaffID IN (" & MemberDynamicList & ")"
+                ElseIf tmpInt > 0 Then
+                    SearchCode1 = " AND 0=1"
                 End If
                 SearchCode = "select MemberStaffID As MemberID FROM UserDefineValue WHERE MemberOrStaff=1 AND HistoryGroupID=0 " & SearchCode & SearchCode1
                 SearchCode3 = SearchCode3 & "<br>" & SearchCode

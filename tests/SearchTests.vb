@@ -11,11 +11,11 @@ Public Class SearchTests
 
     Private Function Search(Optional ByVal Groups As String = "", Optional ByVal Code As String = "", Optional ByVal FirstName As String = "", Optional ByVal LastName As String = "", Optional ByVal Telephone As String = "", Optional ByVal Mobile As String = "", Optional ByVal GenderValue As Integer = 0,
                             Optional ByVal AgeSel As Integer = 0, Optional ByVal FromAge As String = "", Optional ByVal ToAge As String = "", Optional ByVal SelMonth As String = "", Optional ByVal SelYear As String = "", Optional ByVal SelMonth1 As String = "", Optional ByVal SelYear1 As String = "", Optional ByVal SelMonth2 As String = "", Optional ByVal SelYear2 As String = "",
-                            Optional ByVal OptionIDs As String = "", Optional ByVal Numeric As String = "", Optional ByVal DateRule As String = "", Optional ByVal Provinces As String = "", Optional ByVal City As String = "", Optional ByVal ExpireRange As Integer = 0, Optional ByVal OnlyNotExpire As Boolean = False) As String
+                            Optional ByVal OptionIDs As String = "", Optional ByVal Numeric As String = "", Optional ByVal DateRule As String = "", Optional ByVal Provinces As String = "", Optional ByVal City As String = "", Optional ByVal ExpireRange As Integer = 0, Optional ByVal OnlyNotExpire As Boolean = False, Optional ByVal StaffID As Integer = 1) As String
         Dim GroupBox As ListBox = If(Groups = "", Chosen(), Chosen(Groups.Split(","c)))
         Dim ProvinceBox As ListBox = If(Provinces = "", Chosen(), Chosen(Provinces.Split(","c)))
         Return Names(CRM.SearchMember(MemberIDList, GroupBox, Code, FirstName, LastName, Telephone, Mobile, GenderValue, "", AgeSel, FromAge, ToAge, SelMonth, SelYear, SelMonth1, SelYear1, SelMonth2, SelYear2,
-                                      {OptionIDs}, {Numeric}, {DateRule}, 1, ProvinceBox, City, ExpireRange, OnlyNotExpire, 0, Db.Connection))
+                                      OptionIDs.Split(";"c), Numeric.Split(";"c), DateRule.Split(";"c), StaffID, ProvinceBox, City, ExpireRange, OnlyNotExpire, 0, Db.Connection))
     End Function
 
     <Fact>
@@ -52,6 +52,10 @@ Public Class SearchTests
         Assert.Equal("Anna", Search(Numeric:=">= 100"))
         Assert.Equal("", Search(Numeric:=">= 100", OptionIDs:="2"))
         Assert.Equal("Carl", Search(DateRule:="< { d '2020-01-01' }"))
+        'Staff 3 searches two option fields and two numeric fields, one criterion each, split by ";"
+        Assert.Equal("", Search(StaffID:=3, OptionIDs:="1;1,2", Numeric:=";"))
+        Assert.Equal("Anna", Search(StaffID:=3, OptionIDs:=";", Numeric:=">= 100;>= 1"))
+        Assert.Equal("", Search(StaffID:=3, OptionIDs:=";", Numeric:=">= 1000;>= 1"))
     End Sub
 
     <Fact>

@@ -11,7 +11,7 @@ Public Class SetUpAndCouponTests
     <Fact>
     Public Sub SearchColumnsAreChosenOnceAndRenumbered()
         Assert.Equal("Colour,Hobby", Names(CRM.UDDForDynamic(2, 1, Db.Connection), "UDDName"))
-        Assert.Equal("Points", Names(CRM.UDDForDynamic(2, 2, Db.Connection), "UDDName"))
+        Assert.Equal("Points,Visits", Names(CRM.UDDForDynamic(2, 2, Db.Connection), "UDDName"))
         Assert.Equal("Joined Club", Names(CRM.UDDForDynamic(2, 3, Db.Connection), "UDDName"))
         CRM.AddUDDForDynamic(2, 1, 1, Db.Connection)
         CRM.AddUDDForDynamic(2, 1, 6, Db.Connection)
@@ -34,7 +34,7 @@ Public Class SetUpAndCouponTests
     <Fact>
     Public Sub ListsOptionsAndTheFieldsTheExportUses()
         Assert.Equal("Chess,Golf", Names(CRM.UDDOption(1, Db.Connection), "OptionName"))
-        Assert.Equal("Joined Club,Nickname,Points", Names(CRM.UDDForDynamicAll(0, Db.Connection), "UDDName"))
+        Assert.Equal("Joined Club,Nickname,Points,Visits", Names(CRM.UDDForDynamicAll(0, Db.Connection), "UDDName"))
         Assert.Equal("Joined Club", Names(CRM.UDDForDynamicAll(1, Db.Connection), "UDDName"))
     End Sub
 

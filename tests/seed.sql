@@ -9,12 +9,13 @@ INSERT INTO Members (MemberID, MemberCode, MemberFirstName, MemberLastName, Memb
  (5, 'M005', 'Eve', 'Black', NULL, NULL, NULL, NULL, 0, NULL, NULL, '0855555555', NULL, NULL, 2, 1, NULL, NULL, NOW(), 0);
 INSERT INTO UserDefineData (UDDID, UDDName, UDDTypeID, UDDPropID, MemberOrStaff, Deleted) VALUES
  (1, 'Hobby', 3, 1, 1, 0), (2, 'Points', 2, 1, 1, 0), (3, 'Joined Club', 5, 1, 1, 0),
- (4, 'Nickname', 1, 1, 1, 0), (5, 'Old Field', 3, 1, 1, 1), (6, 'Colour', 4, 3, 1, 0);
-INSERT INTO UserDefineOption VALUES (1, 1, 'Golf'), (1, 2, 'Chess'), (6, 1, 'Red');
+ (4, 'Nickname', 1, 1, 1, 0), (5, 'Old Field', 3, 1, 1, 1), (6, 'Colour', 4, 3, 1, 0), (7, 'Visits', 2, 1, 1, 0);
+INSERT INTO UserDefineOption VALUES (1, 1, 'Golf'), (1, 2, 'Chess'), (6, 1, 'Red'), (6, 2, 'Blue');
 INSERT INTO UserDefineValue (UDDID, MemberStaffID, OptionID, UDVText, UDVValue, UDVDate) VALUES
  (1, 1, 1, NULL, NULL, NULL), (1, 2, 2, NULL, NULL, NULL), (2, 1, 0, NULL, 150, NULL), (2, 2, 0, NULL, 50, NULL),
- (3, 1, 0, NULL, NULL, '2021-03-15'), (3, 3, 0, NULL, NULL, '2019-07-01'), (4, 1, 0, 'Annie', NULL, NULL);
-INSERT INTO MemberSearchColumn VALUES (1, 1, 1, 1), (1, 2, 2, 1), (1, 3, 3, 1);
+ (3, 1, 0, NULL, NULL, '2021-03-15'), (3, 3, 0, NULL, NULL, '2019-07-01'), (4, 1, 0, 'Annie', NULL, NULL),
+ (6, 3, 1, NULL, NULL, NULL), (6, 3, 2, NULL, NULL, NULL), (7, 1, 0, NULL, 3, NULL);
+INSERT INTO MemberSearchColumn VALUES (1, 1, 1, 1), (1, 2, 2, 1), (1, 3, 3, 1), (3, 1, 1, 1), (3, 1, 6, 2), (3, 2, 2, 1), (3, 2, 7, 2);
 INSERT INTO VoucherDetail VALUES
  (10, 'Birthday Coupon', 4, 1, 0, CURDATE() + INTERVAL 30 DAY, 0), (11, 'Expired Coupon', 4, 1, 0, CURDATE() - INTERVAL 1 DAY, 0),
  (12, 'Sold Coupon', 5, 1, 1, NULL, 0), (13, 'Gift Voucher', 1, 1, 0, NULL, 0), (14, 'Welcome Coupon', 5, 1, 0, NULL, 0);
