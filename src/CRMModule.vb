@@ -394,30 +394,30 @@ Public Class CRMModule
         Dim msg As String = ""
         Dim Today As Date = Date.Now.Date
         For Row = 0 To dtTable.Rows.Count - 1
-            MyField = dtTable.Rows(Row).Item("MemberFirstName") & " " & dtTable.Rows(Row).Item("MemberLastName")
+            MyField = WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberFirstName") & " " & dtTable.Rows(Row).Item("MemberLastName"))
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberEmail")) Then
-                MyField += "<br><a href=""mailto:" + dtTable.Rows(Row).Item("MemberEmail") + """>" + dtTable.Rows(Row).Item("MemberEmail") + "</a>"
+                MyField += "<br><a href=""mailto:" + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberEmail")) + """>" + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberEmail")) + "</a>"
             End If
             MyRow = dtLocal.NewRow
             MyRow.Item("#") = Row + 1
             Today = Date.Now.Date
-            MyRow.Item(CodeField) = dtTable.Rows(Row).Item("MemberCode")
+            MyRow.Item(CodeField) = WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberCode"))
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberExpiration")) Then
                 If dtTable.Rows(Row).Item("MemberExpiration") < Today Then
-                    MyRow.Item(CodeField) = "<font color=""red"">" + dtTable.Rows(Row).Item("MemberCode") + "</font>"
+                    MyRow.Item(CodeField) = "<font color=""red"">" + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberCode")) + "</font>"
                 End If
             End If
             MyRow.Item(FullNameField) = "<a href=""JavaScript: newWindow = window.open( '../members/member_stat.aspx?MemberID=" & dtTable.Rows(Row).Item("MemberID").ToString & "', '', 'width=950,height=700,toolbar=0,location=0,directories=0,status=0,menuBar=0,scrollBars=1,resizable=1' ); newWindow.focus()"">" & MyField & "</a>"
             StringAdd = ""
             StringAdd1 = ""
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberAddress1")) Then
-                StringAdd = StringAdd + dtTable.Rows(Row).Item("MemberAddress1")
+                StringAdd = StringAdd + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberAddress1"))
             End If
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberAddress2")) Then
-                StringAdd1 = StringAdd1 + dtTable.Rows(Row).Item("MemberAddress2")
+                StringAdd1 = StringAdd1 + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberAddress2"))
             End If
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberCity")) Then
-                StringAdd1 += " " + dtTable.Rows(Row).Item("MemberCity")
+                StringAdd1 += " " + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberCity"))
             End If
             If Trim(StringAdd1) <> "" Then
                 StringAdd = StringAdd & "<br>" & StringAdd1
@@ -427,7 +427,7 @@ Public Class CRMModule
                 StringAdd1 = StringAdd1 + dtTable.Rows(Row).Item("ProvinceName")
             End If
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberZipCode")) Then
-                StringAdd1 += " " + dtTable.Rows(Row).Item("MemberZipCode")
+                StringAdd1 += " " + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberZipCode"))
             End If
             If Trim(StringAdd1) <> "" Then
                 StringAdd = StringAdd & "<br>" & StringAdd1
@@ -451,12 +451,12 @@ Public Class CRMModule
                 End If
             End If
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberTelephone")) Then
-                TelNo = dtTable.Rows(Row).Item("MemberTelephone")
+                TelNo = WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberTelephone"))
             Else
                 TelNo = "N/A"
             End If
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberMobile")) Then
-                TelNo += "<br>" + dtTable.Rows(Row).Item("MemberMobile")
+                TelNo += "<br>" + WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberMobile"))
                 MobileList = MobileList & "," & dtTable.Rows(Row).Item("MemberID").ToString
                 MobileCount = MobileCount + 1
             Else

@@ -24,6 +24,7 @@ Public Class MemberListAndExportTests
         Assert.Equal("<font color=""red"">M002</font>", Bob("Code"))
         Assert.Contains("member_stat.aspx?MemberID=1'", Anna("Name"))
         Assert.Contains("Anna Smith<br><a href=""mailto:anna@example.com"">anna@example.com</a>", Anna("Name"))
+        Assert.Contains("Bob Jones<br><a href=""mailto:bob&lt;at&gt;example"">bob&lt;at&gt;example</a>", Bob("Name"))
         Assert.Equal("1 Main Road<br>Floor 2 Springfield<br>Bangkok 10100", Anna("Address"))
         Assert.Equal("F,M,M", Names(List, "Gender"))
         Assert.Equal("Gold,Silver,Gold", Names(List, "Group"))

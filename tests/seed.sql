@@ -3,7 +3,7 @@ INSERT INTO MemberGroup VALUES (1, 'Staff', 0), (2, 'Gold', 0), (3, 'Silver', 0)
 INSERT INTO Provinces VALUES (1, 'Bangkok', 1), (2, 'Chiang Mai', 1);
 INSERT INTO Members (MemberID, MemberCode, MemberFirstName, MemberLastName, MemberEmail, MemberAddress1, MemberAddress2, MemberCity, MemberProvince, MemberZipCode, MemberTelephone, MemberMobile, MemberBirthDay, MemberExpiration, MemberGender, MemberGroupID, MemberAdditional, InputDate, UpdateDate, Deleted) VALUES
  (1, 'M001', 'Anna', 'Smith', 'anna@example.com', '1 Main Road', 'Floor 2', 'Springfield', 1, '10100', '021111', '0811111111', '1990-05-20', CURDATE() + INTERVAL 10 DAY, 2, 2, 'VIP', '2020-01-02', NOW(), 0),
- (2, 'M002', 'Bob', 'Jones', 'bob-at-example', NULL, NULL, 'Shelbyville', 2, NULL, NULL, NULL, '1985-02-10', CURDATE() - INTERVAL 5 DAY, 1, 3, NULL, NULL, NULL, 0),
+ (2, 'M002', 'Bob', 'Jones', 'bob<at>example', NULL, NULL, 'Shelbyville', 2, NULL, NULL, NULL, '1985-02-10', CURDATE() - INTERVAL 5 DAY, 1, 3, NULL, NULL, NULL, 0),
  (3, 'M003', 'Carl', 'Brown', NULL, NULL, NULL, NULL, 0, NULL, '023333', '0833333333', NULL, NULL, 1, 2, NULL, '2021-06-01', NOW(), 0),
  (4, 'M004', 'Dana', 'White', NULL, NULL, NULL, NULL, 0, NULL, NULL, '0844444444', NULL, NULL, 2, 2, NULL, NULL, NOW(), 1),
  (5, 'M005', 'Eve', 'Black', NULL, NULL, NULL, NULL, 0, NULL, NULL, '0855555555', NULL, NULL, 2, 1, NULL, NULL, NOW(), 0);
