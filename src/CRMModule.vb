@@ -437,6 +437,9 @@ Public Class CRMModule
             MyRow.Item(GroupField) = dtTable.Rows(Row).Item("MemberGroupName")
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberBirthDay")) Then
                 Age = Year(Now) - Year(dtTable.Rows(Row).Item("MemberBirthDay"))
+                If DateAdd("yyyy", Age, dtTable.Rows(Row).Item("MemberBirthDay")) > Now Then
+                    Age = Age - 1
+                End If
                 MyRow.Item(BirthdayField) = DateTimeUtil.FormatDateTime(CDate(dtTable.Rows(Row).Item("MemberBirthDay")), "DateOnly")
                 MyRow.Item(AgeField) = Age.ToString
             Else

@@ -29,7 +29,7 @@ Public Class MemberListAndExportTests
         Assert.Equal("F,M,M", Names(List, "Gender"))
         Assert.Equal("Gold,Silver,Gold", Names(List, "Group"))
         Assert.Equal("1990-05-20", Anna("Birthday"))
-        Assert.Equal((Year(Date.Now) - 1990).ToString, Anna("Age"))
+        Assert.Equal((Year(Date.Now) - 1990 - If(Date.Today < New Date(Year(Date.Now), 5, 20), 1, 0)).ToString, Anna("Age"))
         Assert.Equal("-", Carl("Age"))
         Assert.Equal("021111<br>0811111111", Anna("Tel"))
         Assert.Equal("N/A<br>N/A", Bob("Tel"))
