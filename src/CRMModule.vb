@@ -11,7 +11,7 @@ Public Class CRMModule
         Dim rsm, rsc, rsd, rsCfg As DataTable
         Dim SendDateValue As String
         Dim rsHis As DataTable
-        Dim StrSQL, StrSQL1, SendDateS, CouponEx As String
+        Dim StrSQL, StrSQL1, CouponEx As String
         Dim TmpDate, BDay, TmpDate2, TmpDate3 As DateTime
         Dim tmpInt As Integer
         Dim MyDateTime As DateTime
@@ -57,7 +57,6 @@ Public Class CRMModule
         'create Contact filed
         rsd.Columns.Add("MobileNo", Type.GetType("System.String"))
 
-        SendDateS = ""
         If RadioSendDate1.Checked = True Then
             trow = rsc.NewRow
             trow.Item("Name") = "SendDate"
@@ -105,7 +104,6 @@ Public Class CRMModule
             If SelColListSMS.Items(SelNo).Value > 0 Then 'user define field
                 rsHis = objDB.List("select * from UserDefineData where UDDID=" & SelColListSMS.Items(SelNo).Value.ToString, objCnn)
                 trow.Item("Name") = Replace(rsHis.Rows(0).Item("UDDName"), " ", "_")
-                SendDateS = SendDateS & "," & rsHis.Rows(0).Item("UDDID").ToString
                 Select Case rsHis.Rows(0).Item("UDDTypeID")
                     Case 1
                         rsd.Columns.Add(Replace(rsHis.Rows(0).Item("UDDName"), " ", "_"), Type.GetType("System.String"))
@@ -391,7 +389,6 @@ Public Class CRMModule
 
         RegExpire = ""
         Dim expression As String = "^[\w-]+(?:\.[\w-]+)*@(?:[\w-]+\.)+[a-zA-Z]{2,7}$"
-        Dim msg As String = ""
         Dim Today As Date = Date.Now.Date
         For Row = 0 To dtTable.Rows.Count - 1
             MyField = WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberFirstName") & " " & dtTable.Rows(Row).Item("MemberLastName"))
@@ -557,7 +554,7 @@ Public Class CRMModule
         Dim tmpDate1, tmpDate2 As DateTime
         Dim nfi As System.Globalization.DateTimeFormatInfo
         Dim j As Integer
-        Dim SearchCode, SearchCode1, SearchCode3 As String
+        Dim SearchCode, SearchCode1 As String
         Dim trs1 As DataTable
         Dim DateString As String
 
@@ -665,7 +662,6 @@ Public Class CRMModule
         MemberDynamicList = ""
         SearchCode = ""
         SearchCode1 = ""
-        SearchCode3 = ""
         tmpInt = 0
         trs1 = objDB.List("SELECT * FROM MemberSearchColumn b WHERE b.StaffID=" & StaffID.ToString & " AND b.DataType=3 " & " ORDER BY Ordering", objCnn)
         For i = 0 To trs1.Rows.Count - 1
@@ -677,7 +673,6 @@ Public Class CRMModule
                     SearchCode1 = " AND 0=1"
                 End If
                 SearchCode = "select MemberStaffID As MemberID FROM UserDefineValue WHERE MemberOrStaff=1 AND HistoryGroupID=0 " & SearchCode & SearchCode1
-                SearchCode3 = SearchCode3 & "<br>" & SearchCode
                 trs = objDB.List(SearchCode, objCnn)
                 MemberDynamicList = ""
                 For j = 0 To trs.Rows.Count - 1
