@@ -512,7 +512,7 @@ Public Class CRMModule
 
         StrSQL1 = ""
         StrDate = DateTimeUtil.CurrentDate
-        If IsNumeric(VoucherTypeID) And VoucherTypeID >= 0 Then
+        If VoucherTypeID >= 0 Then
             StrSQL1 = StrSQL1 & " AND a.VoucherTypeID=" & VoucherTypeID.ToString
         End If
 
@@ -521,13 +521,9 @@ Public Class CRMModule
     End Function
 
     Public Function GetUsedCoupon(ByVal VoucherTypeID As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As String
-        Dim StrSQL1 As String
-
         If VoucherTypeID > 0 Then
-            StrSQL1 = ""
             'get current use no. of vouchers
-            StrSQL1 = objDB.GetDBList("select VoucherID from Vouchers where Used=1 AND VoucherTypeID=" & VoucherTypeID.ToString, "VoucherID", objCnn)
-            Return StrSQL1
+            Return objDB.GetDBList("select VoucherID from Vouchers where Used=1 AND VoucherTypeID=" & VoucherTypeID.ToString, "VoucherID", objCnn)
         Else
             Return ""
         End If
@@ -537,7 +533,6 @@ Public Class CRMModule
     Public Function GetCouponRange(ByVal VoucherTypeID As Integer, ByVal objCnn As MySql.Data.MySqlClient.MySqlConnection) As DataTable
         Dim StrSQL1 As String
         If VoucherTypeID > 0 Then
-            StrSQL1 = ""
             StrSQL1 = "select * from VoucherRange where VoucherTypeID=" & VoucherTypeID.ToString
             Return objDB.List(StrSQL1, objCnn)
         End If
