@@ -178,10 +178,10 @@ Public Class CRMModule
                         End If
 
                         If Month(BDay) = 2 And Day(BDay) = 29 Then
-                            TmpDate = New DateTime(Year(CDate(Date.Now().ToString("yyyy-MM-dd", nfi))), 2, 28)
+                            TmpDate = New DateTime(Year(Date.Now), 2, 28)
                             trow.Item("SendDate") = TmpDate.ToString("yyyy-MM-dd", nfi)
                         Else
-                            TmpDate2 = New DateTime(Year(CDate(Date.Now().ToString("yyyy-MM-dd", nfi))), Month(BDay), Day(BDay))
+                            TmpDate2 = New DateTime(Year(Date.Now), Month(BDay), Day(BDay))
                             trow.Item("SendDate") = TmpDate2.ToString("yyyy-MM-dd", nfi)
                         End If
                     Else
@@ -200,10 +200,10 @@ Public Class CRMModule
                             BDay = rsm.Rows(SelNo).Item("MemberExpiration")
                         End If
                         If Month(BDay) = 2 And Day(BDay) = 29 Then
-                            TmpDate = New DateTime(Year(CDate(Date.Now().ToString("yyyy-MM-dd", nfi))), 2, 28)
+                            TmpDate = New DateTime(Year(Date.Now), 2, 28)
                             trow.Item("SendDate") = TmpDate.ToString("yyyy-MM-dd", nfi)
                         Else
-                            TmpDate3 = New DateTime(Year(CDate(Date.Now().ToString("yyyy-MM-dd", nfi))), Month(BDay), Day(BDay))
+                            TmpDate3 = New DateTime(Year(Date.Now), Month(BDay), Day(BDay))
                             trow.Item("SendDate") = TmpDate3.ToString("yyyy-MM-dd", nfi)
                         End If
                     Else
@@ -730,7 +730,7 @@ Public Class CRMModule
         DateString = "{ d '" & StrDate & "' }"
         If ExpireRange > 0 Then
             tmpDate1 = DateAdd("d", ExpireRange + 1, Date.Now)
-            StrDate = DateTimeUtil.FormatDate(Day(tmpDate1), Month(tmpDate1), tmpDate1.ToString("yyyy", nfi))
+            StrDate = DateTimeUtil.FormatDate(Day(tmpDate1), Month(tmpDate1), Year(tmpDate1))
             StrSQL1 = StrSQL1 & " AND ( (a.MemberExpiration is not NULL AND a.MemberExpiration < " & StrDate & "))"
         End If
 
@@ -744,10 +744,10 @@ Public Class CRMModule
                 tmpDate2 = New DateTime(Year(Date.Now), 1, 1, 0, 0, 0)
                 tmpFromAge = 1 - CInt(FromAge)
                 tmpToAge = 0 - CInt(ToAge)
-                tmpDate1 = DateAdd("yyyy", tmpFromAge, tmpDate1).ToString("yyyy-MM-dd HH:mm:ss", nfi)
-                tmpDate2 = DateAdd("yyyy", tmpToAge, tmpDate2).ToString("yyyy-MM-dd HH:mm:ss", nfi)
-                Exclude1 = DateTimeUtil.FormatDate(Day(tmpDate1), Month(tmpDate1), tmpDate1.ToString("yyyy", nfi))
-                Exclude2 = DateTimeUtil.FormatDate(Day(tmpDate2), Month(tmpDate2), tmpDate2.ToString("yyyy", nfi))
+                tmpDate1 = DateAdd("yyyy", tmpFromAge, tmpDate1)
+                tmpDate2 = DateAdd("yyyy", tmpToAge, tmpDate2)
+                Exclude1 = DateTimeUtil.FormatDate(Day(tmpDate1), Month(tmpDate1), Year(tmpDate1))
+                Exclude2 = DateTimeUtil.FormatDate(Day(tmpDate2), Month(tmpDate2), Year(tmpDate2))
                 If Trim(Exclude1) <> "InvalidDate" And Trim(Exclude2) <> "InvalidDate" Then
                     StrSQL1 = StrSQL1 & " AND (a.MemberBirthDay >= " & Exclude2 & " AND a.MemberBirthDay < " & Exclude1 & ")"
                 End If
@@ -763,8 +763,7 @@ Public Class CRMModule
             If IsNumeric(SelMonth1) And IsNumeric(SelMonth2) And IsNumeric(SelYear1) And IsNumeric(SelYear2) Then
                 tmpDate1 = New DateTime(SelYear1, SelMonth1, 1, 0, 0, 0)
                 tmpDate2 = New DateTime(SelYear2, SelMonth2, 1, 0, 0, 0)
-                tmpDate1 = DateAdd("m", 0, tmpDate1).ToString("yyyy-MM-dd HH:mm:ss", nfi)
-                tmpDate2 = DateAdd("m", 1, tmpDate2).ToString("yyyy-MM-dd HH:mm:ss", nfi)
+                tmpDate2 = DateAdd("m", 1, tmpDate2)
                 Exclude1 = DateTimeUtil.FormatDate(Day(tmpDate1), Month(tmpDate1), Year(tmpDate1))
                 Exclude2 = DateTimeUtil.FormatDate(Day(tmpDate2), Month(tmpDate2), Year(tmpDate2))
                 If Trim(Exclude1) <> "InvalidDate" And Trim(Exclude2) <> "InvalidDate" Then
