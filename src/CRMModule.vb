@@ -14,7 +14,7 @@ Public Class CRMModule
         Dim StrSQL, StrSQL1, CouponEx As String
         Dim TmpDate, BDay, TmpDate2, TmpDate3 As DateTime
         Dim tmpInt As Integer
-        Dim MyDateTime As DateTime
+        Dim BirthDate As DateTime
         Dim trow As DataRow
         Dim nfi As System.Globalization.DateTimeFormatInfo
         Dim ds As DataSet
@@ -86,7 +86,7 @@ Public Class CRMModule
             rsd.Columns.Add("CouponNo", Type.GetType("System.String"))
 
             If IsDate(rsCoupon.Rows(0).Item("ExpireDate")) Then
-                Dim TmpDate5 As New DateTime(1, 1, 1)
+                Dim CouponExpireDate As DateTime
                 trow = rsc.NewRow
                 trow.Item("Name") = "CouponExpireDate"
                 trow.Item("Label") = "Coupon Expire Date"
@@ -94,8 +94,8 @@ Public Class CRMModule
                 trow.Item("Param") = 1
                 rsc.Rows.Add(trow)
                 rsd.Columns.Add("CouponExpireDate", Type.GetType("System.String"))
-                TmpDate5 = rsCoupon.Rows(0).Item("ExpireDate")
-                CouponEx = TmpDate5.ToString("yyyy-MM-dd", nfi)
+                CouponExpireDate = rsCoupon.Rows(0).Item("ExpireDate")
+                CouponEx = CouponExpireDate.ToString("yyyy-MM-dd", nfi)
             End If
         End If
 
@@ -270,8 +270,8 @@ Public Class CRMModule
                             End If
                         Case -98
                             If Not IsDBNull(rsm.Rows(SelNo).Item("MemberBirthDay")) Then
-                                MyDateTime = rsm.Rows(SelNo).Item("MemberBirthDay")
-                                trow.Item("Birthday") = MyDateTime.ToString("yyyy-MM-dd", nfi)
+                                BirthDate = rsm.Rows(SelNo).Item("MemberBirthDay")
+                                trow.Item("Birthday") = BirthDate.ToString("yyyy-MM-dd", nfi)
                             Else
                                 trow.Item("Birthday") = ""
                             End If
