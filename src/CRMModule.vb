@@ -397,7 +397,6 @@ Public Class CRMModule
             End If
             MyRow = dtLocal.NewRow
             MyRow.Item("#") = Row + 1
-            Today = Date.Now.Date
             MyRow.Item(CodeField) = WebUtility.HtmlEncode(dtTable.Rows(Row).Item("MemberCode"))
             If Not IsDBNull(dtTable.Rows(Row).Item("MemberExpiration")) Then
                 If dtTable.Rows(Row).Item("MemberExpiration") < Today Then
